@@ -5,38 +5,38 @@
 Public Class ASSStyleScriptLine
     Inherits StyleScriptLine
 
-    Public Overrides Property BackColor() As Utils.SSAColor
+    Public Overrides Property BackColor() As SSAColor
         Get
             Return Utils.ParseColorASS(Me("BackColour"))
         End Get
-        Set(ByVal value As Utils.SSAColor)
+        Set(ByVal value As SSAColor)
             Me("BackColour") = Utils.ToASSColorString(value)
         End Set
     End Property
 
-    Public Overrides Property OutlineColor() As Utils.SSAColor
+    Public Overrides Property OutlineColor() As SSAColor
         Get
             Return Utils.ParseColorASS(Me("OutlineColour"))
         End Get
-        Set(ByVal value As Utils.SSAColor)
+        Set(ByVal value As SSAColor)
             Me("OutlineColour") = Utils.ToASSColorString(value)
         End Set
     End Property
 
-    Public Overrides Property PrimaryColor() As Utils.SSAColor
+    Public Overrides Property PrimaryColor() As SSAColor
         Get
             Return Utils.ParseColorASS(Me("PrimaryColour"))
         End Get
-        Set(ByVal value As Utils.SSAColor)
+        Set(ByVal value As SSAColor)
             Me("PrimaryColour") = Utils.ToASSColorString(value)
         End Set
     End Property
 
-    Public Overrides Property SecondaryColor() As Utils.SSAColor
+    Public Overrides Property SecondaryColor() As SSAColor
         Get
             Return Utils.ParseColorASS(Me("SecondaryColour"))
         End Get
-        Set(ByVal value As Utils.SSAColor)
+        Set(ByVal value As SSAColor)
             Me("SecondaryColour") = Utils.ToASSColorString(value)
         End Set
     End Property

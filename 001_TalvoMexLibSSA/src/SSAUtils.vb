@@ -6,6 +6,53 @@ Public Enum BorderStyles
   OpaqueBox = 3
 End Enum
 
+''' <summary>
+''' A style's Alignment field. ASS places it as on a numeric keypad; SSA keeps 1 to 3 for the
+''' bottom, adds 4 for the top and 8 for the middle. Any other number is kept as it is.
+''' </summary>
+Public Enum Alignments
+  BottomLeft = 1
+  BottomCenter = 2
+  BottomRight = 3
+  MiddleLeft = 4
+  MiddleCenter = 5
+  MiddleRight = 6
+  TopLeft = 7
+  TopCenter = 8
+  TopRight = 9
+  SSATopLeft = 5
+  SSATopCenter = 6
+  SSATopRight = 7
+  SSAMiddleLeft = 9
+  SSAMiddleCenter = 10
+  SSAMiddleRight = 11
+End Enum
+
+''' <summary>
+''' A style's Encoding field: the Windows character set number. Any other byte is kept as it is.
+''' </summary>
+Public Enum Charsets As Byte
+  ANSI = 0
+  [Default] = 1
+  Symbol = 2
+  Mac = 77
+  ShiftJIS = 128
+  Hangeul = 129
+  Johab = 130
+  GB2312 = 134
+  ChineseBig5 = 136
+  Greek = 161
+  Turkish = 162
+  Vietnamese = 163
+  Hebrew = 177
+  Arabic = 178
+  Baltic = 186
+  Russian = 204
+  Thai = 222
+  EastEurope = 238
+  OEM = 255
+End Enum
+
 Public Enum SubStationAlphaFileType
   SSA = 0
   ASS = 1
