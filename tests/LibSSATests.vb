@@ -45,6 +45,21 @@ Public Module Scripts
     End Function
 End Module
 
+''' <summary>
+''' A stream whose Read hands back at most seven bytes at a time.
+''' </summary>
+Public Class TrickleStream
+    Inherits MemoryStream
+
+    Public Sub New(ByVal bytes As Byte())
+        MyBase.New(bytes)
+    End Sub
+
+    Public Overrides Function Read(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer) As Integer
+        Return MyBase.Read(buffer, offset, Math.Min(count, 7))
+    End Function
+End Class
+
 Public Class ParserTests
     <Fact>
     Public Sub ParsesWholeScriptsFromEverySource()
@@ -61,6 +76,9 @@ Public Class ParserTests
         IO.File.WriteAllText(path, ASS, Encoding.GetEncoding(1252))
         Assert.Equal(expected, Shape(ScriptParser.ParseFile(path, Encoding.GetEncoding(1252))))
         IO.File.Delete(path)
+        Dim offset As New TrickleStream(Encoding.UTF8.GetBytes("junk" & ASS))
+        offset.Position = 4
+        Assert.Equal(expected, Shape(ScriptParser.ParseFile(offset)))
 
         Dim ssaFile As SubStationAlphaFile = ScriptParser.ParseFile(SSA)
         Assert.Equal(SubStationAlphaFileType.SSA, ssaFile.Type)
@@ -168,6 +186,20 @@ Public Class StyleTests
         s.OutlineColor = New SSAColor(0, 255, 0, 0) : s.BackColor = New SSAColor(255, 0, 0, 255)
         Assert.Equal("Style: Main,Verdana,30,&H01040302,&H05080706,&H000000FF,&HFFFF0000,0,-1,0,-1,50,60,-1,12.35,3,4,0,12,1,2,3,128", s.Content)
         Assert.Same(s, file.GetStyleByName("main"))
+    End Sub
+
+    <Fact>
+    Public Sub AngleUsesAPointInEveryCulture()
+        Dim s As ASSStyleScriptLine = CType(ScriptParser.ParseFile(ASS).GetStyleByName("Default"), ASSStyleScriptLine)
+        Dim before As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal(5.5F, s.Angle)
+            s.Angle = 1.5F
+            Assert.Equal("1.50", s("Angle"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = before
+        End Try
     End Sub
 
     <Fact>

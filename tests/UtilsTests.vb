@@ -83,6 +83,14 @@ Public Class ObservableListTests
         Assert.Throws(Of ArgumentException)(Sub() DirectCast(_list, IList).Add(1))
         Assert.Empty(_log)
     End Sub
+
+    <Fact>
+    Public Sub RemoveAllTakesOnlyTheItemsThatMatch()
+        Dim other As New String("b"c, 1)
+        Dim list As New ObservableList(Of String)(New String() {"b", other})
+        Assert.Equal(1, list.RemoveAll(Function(s) s Is other))
+        Assert.Same("b", list.Single())
+    End Sub
 End Class
 
 Public Class AsyncHelperTests
@@ -101,6 +109,18 @@ Public Class AsyncHelperTests
         Assert.True(done.Wait(10000))
         Assert.True(poolThread)
         Assert.Equal(5, sum)
+    End Sub
+
+    <Fact>
+    Public Sub AThrowingDelegateGetsNoCompletionCallback()
+        Dim called As Boolean
+        Dim fails As [Sub](Of Integer) = Sub(p) Throw New InvalidOperationException()
+        Dim failsToo As [Function](Of Integer) = Function() Integer.Parse("x")
+        Dim results As IAsyncResult() = {AsyncHelper.InvokeMethodAsync(Of Integer)(fails, 1, New [Sub](Sub() called = True)), _
+                                         AsyncHelper.InvokeFunctionAsync(Of Integer)(failsToo, Sub(r) called = True)}
+        Assert.True(WaitHandle.WaitAll(results.Select(Function(r) r.AsyncWaitHandle).ToArray(), 10000))
+        Thread.Sleep(500)
+        Assert.False(called)
     End Sub
 End Class
 

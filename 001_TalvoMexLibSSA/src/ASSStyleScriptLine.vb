@@ -91,12 +91,12 @@ Public Class ASSStyleScriptLine
 
     Public Overloads Property Angle() As Single
         Get
-            Return Single.Parse(Me("Angle"))
+            Return Single.Parse(Me("Angle"), Globalization.CultureInfo.InvariantCulture)
         End Get
         Set(ByVal value As Single)
-            ' Two decimals, e.g. 12.345 is stored as "12.35". Both parse and format use the
-            ' current culture's decimal separator.
-            Me("Angle") = value.ToString("F2")
+            ' Two decimals, e.g. 12.345 is stored as "12.35". Both parse and format use a point
+            ' as the decimal separator, whatever the current culture.
+            Me("Angle") = value.ToString("F2", Globalization.CultureInfo.InvariantCulture)
         End Set
     End Property
 

@@ -56,10 +56,11 @@ Public NotInheritable Class ScriptParser
     End Function
 
     Public Shared Function ParseFile(ByVal s As Stream) As SubStationAlphaFile
-        ' Reads the whole stream into memory to detect the encoding. This needs a stream that
-        ' reports its Length.
-        Dim bytes(CInt(s.Length - 1)) As Byte
-        s.Read(bytes, 0, bytes.Length)
+        ' Reads the rest of the stream, from its current position, into memory to detect the
+        ' encoding.
+        Dim rest As New MemoryStream()
+        s.CopyTo(rest)
+        Dim bytes As Byte() = rest.ToArray()
         Dim enc As Encoding = TalvoMex.Utils.Utils.DetectEncoding(bytes)
         Using ms As New MemoryStream(bytes)
             Return ParseFile(ms, enc)

@@ -12,7 +12,11 @@ Public NotInheritable Class AsyncHelper
 	Private Shared Sub AsyncMethodCompleted(ByVal ar As IAsyncResult)
 		' Get access to the delegate instance to obtain the output parameters 
 		' and release the resources allocated by BeginInvoke
-		CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub).EndInvoke(ar)
+		Try
+			CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		' if there was a "complete callback", then call it passing it the Delegate instance
 		' as an argument
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub Then
@@ -28,9 +32,15 @@ Public NotInheritable Class AsyncHelper
 	''' cast succeed.
 	''' </summary>
 	Private Shared Sub AsyncMethodCompleted(Of P1)(ByVal ar As IAsyncResult)
-		' If the delegate threw, EndInvoke rethrows that exception here on the pool thread,
-		' and the completion callback below is not reached.
-		CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub(Of P1)).EndInvoke(ar)
+		' If the delegate threw, EndInvoke rethrows that exception here on the pool thread. It is
+		' caught, since nothing above would catch it and the process would end, and the
+		' completion callback below is not called. A caller that needs the exception passes its
+		' own AsyncCallback and calls EndInvoke there.
+		Try
+			CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub(Of P1)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		' Only a parameterless Sub in AsyncState is called. Any other state object is ignored,
 		' and the same holds for the handlers with more parameters.
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub Then
@@ -38,25 +48,41 @@ Public NotInheritable Class AsyncHelper
 		End If
 	End Sub
 	Private Shared Sub AsyncMethodCompleted(Of P1, P2)(ByVal ar As IAsyncResult)
-		CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub(Of P1, P2)).EndInvoke(ar)
+		Try
+			CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub(Of P1, P2)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub Then
 			CType(ar.AsyncState, DelegateStubs.Sub).Invoke()
 		End If
 	End Sub
 	Private Shared Sub AsyncMethodCompleted(Of P1, P2, P3)(ByVal ar As IAsyncResult)
-		CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub(Of P1, P2, P3)).EndInvoke(ar)
+		Try
+			CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub(Of P1, P2, P3)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub Then
 			CType(ar.AsyncState, DelegateStubs.Sub).Invoke()
 		End If
 	End Sub
 	Private Shared Sub AsyncMethodCompleted(Of P1, P2, P3, P4)(ByVal ar As IAsyncResult)
-		CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub(Of P1, P2, P3, P4)).EndInvoke(ar)
+		Try
+			CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub(Of P1, P2, P3, P4)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub Then
 			CType(ar.AsyncState, DelegateStubs.Sub).Invoke()
 		End If
 	End Sub
 	Private Shared Sub AsyncMethodCompleted(Of P1, P2, P3, P4, P5)(ByVal ar As IAsyncResult)
-		CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub(Of P1, P2, P3, P4, P5)).EndInvoke(ar)
+		Try
+			CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Sub(Of P1, P2, P3, P4, P5)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub Then
 			CType(ar.AsyncState, DelegateStubs.Sub).Invoke()
 		End If
@@ -178,7 +204,12 @@ Public NotInheritable Class AsyncHelper
 	' This method will be called when any of the Function.InvokeAsyncXXX method complete
 	Private Shared Sub AsyncFunctionCompleted(Of R)(ByVal ar As IAsyncResult)
 		' Get the value returned by the invoked function
-		Dim returnValue As R = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R)).EndInvoke(ar)
+		Dim returnValue As R
+		Try
+			returnValue = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		' Only a Sub(Of R) whose R matches exactly receives the return value. With any other
 		' state object the check fails and the value is dropped.
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub(Of R) Then
@@ -187,35 +218,60 @@ Public NotInheritable Class AsyncHelper
 		End If
 	End Sub
 	''' <summary>
-	''' If the function threw, EndInvoke rethrows here and no value reaches the completion
-	''' callback.
+	''' If the function threw, EndInvoke rethrows here. The exception is caught so that it does
+	''' not end the process on the pool thread, and the completion callback is not called.
 	''' </summary>
 	Private Shared Sub AsyncFunctionCompleted(Of R, P1)(ByVal ar As IAsyncResult)
-		Dim returnValue As R = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R, P1)).EndInvoke(ar)
+		Dim returnValue As R
+		Try
+			returnValue = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R, P1)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub(Of R) Then
 			CType(ar.AsyncState, DelegateStubs.Sub(Of R)).Invoke(returnValue)
 		End If
 	End Sub
 	Private Shared Sub AsyncFunctionCompleted(Of R, P1, P2)(ByVal ar As IAsyncResult)
-		Dim returnValue As R = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R, P1, P2)).EndInvoke(ar)
+		Dim returnValue As R
+		Try
+			returnValue = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R, P1, P2)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub(Of R) Then
 			CType(ar.AsyncState, DelegateStubs.Sub(Of R)).Invoke(returnValue)
 		End If
 	End Sub
 	Private Shared Sub AsyncFunctionCompleted(Of R, P1, P2, P3)(ByVal ar As IAsyncResult)
-		Dim returnValue As R = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R, P1, P2, P3)).EndInvoke(ar)
+		Dim returnValue As R
+		Try
+			returnValue = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R, P1, P2, P3)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub(Of R) Then
 			CType(ar.AsyncState, DelegateStubs.Sub(Of R)).Invoke(returnValue)
 		End If
 	End Sub
 	Private Shared Sub AsyncFunctionCompleted(Of R, P1, P2, P3, P4)(ByVal ar As IAsyncResult)
-		Dim returnValue As R = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R, P1, P2, P3, P4)).EndInvoke(ar)
+		Dim returnValue As R
+		Try
+			returnValue = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R, P1, P2, P3, P4)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub(Of R) Then
 			CType(ar.AsyncState, DelegateStubs.Sub(Of R)).Invoke(returnValue)
 		End If
 	End Sub
 	Private Shared Sub AsyncFunctionCompleted(Of R, P1, P2, P3, P4, P5)(ByVal ar As IAsyncResult)
-		Dim returnValue As R = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R, P1, P2, P3, P4, P5)).EndInvoke(ar)
+		Dim returnValue As R
+		Try
+			returnValue = CType(CType(ar, AsyncResult).AsyncDelegate, DelegateStubs.Function(Of R, P1, P2, P3, P4, P5)).EndInvoke(ar)
+		Catch
+			Return
+		End Try
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub(Of R) Then
 			CType(ar.AsyncState, DelegateStubs.Sub(Of R)).Invoke(returnValue)
 		End If

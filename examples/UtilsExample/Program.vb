@@ -12,6 +12,13 @@ Module Program
             Console.Error.WriteLine("usage: UtilsExample <file> [<file> ...]")
             Return 1
         End If
+        ' A file that fails to open would get no callback, and the wait below would not end.
+        For Each path As String In args
+            If Not File.Exists(path) Then
+                Console.Error.WriteLine("no such file: {0}", path)
+                Return 1
+            End If
+        Next
 
         Using pending As New CountdownEvent(args.Length)
             For Each path As String In args

@@ -352,9 +352,8 @@ Namespace Collections
                 ' A cancelled removal reports zero removed items.
                 Return 0
             End If
-            ' Every element equal to any collected match is removed. Duplicates of a matched value
-            ' are all removed, and each one is also listed in matches.
-            Dim result As Integer = Me._internalList.RemoveAll(New Predicate(Of T)(Function(o) matches.Contains(o)))
+            ' The predicate decides again, so an item that only equals a match is kept.
+            Dim result As Integer = Me._internalList.RemoveAll(match)
             OnAfterRemove(matches)
             Return result
         End Function
