@@ -1,5 +1,3 @@
-Imports TalvoMex.Utils
-
 ''' <summary>
 ''' Base for dialogue lines. Fields are reached by name through the active format, and a line must
 ''' split into exactly FieldCount values.

@@ -1,4 +1,3 @@
-Imports TalvoMex.Utils.Text
 Imports System.Text
 Imports TalvoMex.Utils.Collections
 

@@ -1,6 +1,5 @@
 Imports System
 Imports System.Security.Cryptography
-Imports System.Text
 
 ''' <summary>
 ''' Implements a 32-bit CRC hash algorithm compatible with Zip etc.

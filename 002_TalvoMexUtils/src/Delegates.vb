@@ -1,6 +1,5 @@
 Imports System.Runtime.Remoting.Messaging
 Imports System
-Imports System.Threading
 
 ''' <summary>
 ''' Helper object that offers support to execute methods into a thread pool in an asynchronously manner.

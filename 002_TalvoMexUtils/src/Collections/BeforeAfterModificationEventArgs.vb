@@ -1,5 +1,3 @@
-Imports System.Collections
-
 Namespace Collections
 
     ''' <summary>
