@@ -45,7 +45,7 @@ Public Class ASSStyleScriptLine
         Get
             ' Any nonzero value reads as True. Writes always use "-1" for True and "0" for False,
             ' so a stored "1" becomes "-1" once the property is set.
-            Return If(Integer.Parse(Me("Underline")) = 0, False, True)
+            Return Integer.Parse(Me("Underline")) <> 0
         End Get
         Set(ByVal value As Boolean)
             Me("Underline") = If(value, "-1", "0")
@@ -55,7 +55,7 @@ Public Class ASSStyleScriptLine
 
     Public Overloads Property StrikeOut() As Boolean
         Get
-            Return If(Integer.Parse(Me("StrikeOut")) = 0, False, True)
+            Return Integer.Parse(Me("StrikeOut")) <> 0
         End Get
         Set(ByVal value As Boolean)
             Me("StrikeOut") = If(value, "-1", "0")

@@ -62,8 +62,7 @@ Public Structure SSAColor
     End Operator
 
     Public Shared Narrowing Operator CType(ByVal obj As Drawing.Color) As SSAColor
-        Dim color As New SSAColor(Not obj.A, obj.R, obj.G, obj.B)
-        Return color
+        Return New SSAColor(Not obj.A, obj.R, obj.G, obj.B)
     End Operator
 
 
@@ -85,8 +84,7 @@ Public Structure SSAColor
             Throw New ArgumentException("Invalid color string", "colorStr")
         Else
             ' The groups are in B, G, R order, so group 3 is red.
-            Dim color As New SSAColor(alpha, ParseHexByte(match.Groups(3).Value), ParseHexByte(match.Groups(2).Value), ParseHexByte(match.Groups(1).Value))
-            Return color
+            Return New SSAColor(alpha, ParseHexByte(match.Groups(3).Value), ParseHexByte(match.Groups(2).Value), ParseHexByte(match.Groups(1).Value))
         End If
     End Function
 
@@ -97,8 +95,7 @@ Public Structure SSAColor
             Throw New ArgumentException("Invalid color string", "colorStr")
         Else
             ' Group 1 is alpha, and groups 2 to 4 are B, G, R.
-            Dim color As New SSAColor(ParseHexByte(match.Groups(1).Value), ParseHexByte(match.Groups(4).Value), ParseHexByte(match.Groups(3).Value), ParseHexByte(match.Groups(2).Value))
-            Return color
+            Return New SSAColor(ParseHexByte(match.Groups(1).Value), ParseHexByte(match.Groups(4).Value), ParseHexByte(match.Groups(3).Value), ParseHexByte(match.Groups(2).Value))
         End If
     End Function
 

@@ -40,7 +40,7 @@ Public MustInherit Class StyleScriptLine
     Public Property Bold() As Boolean
         Get
             ' Any non-zero value reads as True, while True is written back as "-1".
-            Return If(Integer.Parse(Me("Bold")) <> 0, True, False)
+            Return Integer.Parse(Me("Bold")) <> 0
         End Get
         Set(ByVal value As Boolean)
             Me("Bold") = If(value, "-1", "0")
@@ -49,7 +49,7 @@ Public MustInherit Class StyleScriptLine
 
     Public Property Italic() As Boolean
         Get
-            Return If(Integer.Parse(Me("Italic")) <> 0, True, False)
+            Return Integer.Parse(Me("Italic")) <> 0
         End Get
         Set(ByVal value As Boolean)
             Me("Italic") = If(value, "-1", "0")

@@ -86,7 +86,7 @@ Public Class SubStationAlphaFile
         ' Matching is case-insensitive. A null styleName throws here.
         styleName = styleName.ToLowerInvariant()
 
-        Return CType(StyleBlock.Lines.Find(Function(line As ScriptLine) If(TypeOf line Is StyleScriptLine, CType(line, StyleScriptLine).Name.ToLowerInvariant() = styleName, False)), StyleScriptLine)
+        Return CType(StyleBlock.Lines.Find(Function(line As ScriptLine) TypeOf line Is StyleScriptLine AndAlso CType(line, StyleScriptLine).Name.ToLowerInvariant() = styleName), StyleScriptLine)
     End Function
 
 #Region "Handlers"
@@ -127,7 +127,7 @@ Public Class SubStationAlphaFile
         Dim file As New SubStationAlphaFile With {.Type = type}
 
         Dim scriptInfo = New ScriptBlock("Script Info")
-        scriptInfo.Lines.Add(New KeyValueScriptLine("ScriptType", If(CBool(type = SubStationAlphaFileType.ASS), "v4.00+", "v4.00")))
+        scriptInfo.Lines.Add(New KeyValueScriptLine("ScriptType", If(type = SubStationAlphaFileType.ASS, "v4.00+", "v4.00")))
         scriptInfo.Lines.Add(New KeyValueScriptLine("Collisions", "Normal"))
         scriptInfo.Lines.Add(New KeyValueScriptLine("PlayResX", playResX.ToString()))
         scriptInfo.Lines.Add(New KeyValueScriptLine("PlayResY", playResY.ToString()))
@@ -135,12 +135,12 @@ Public Class SubStationAlphaFile
         file.Blocks.Add(scriptInfo)
 
         ' This name must stay consistent with the names StyleBlock looks up for each type.
-        Dim styles = New ScriptBlock(If(CBool(type = SubStationAlphaFileType.ASS), "V4+ Styles", "V4 Styles"))
-        styles.Lines.Add(New FormatDescriptionScriptLine(If(CBool(type = SubStationAlphaFileType.ASS), My.Resources.ASSStyleDefaultFormat, My.Resources.SSAStyleDefaultFormat)))
+        Dim styles = New ScriptBlock(If(type = SubStationAlphaFileType.ASS, "V4+ Styles", "V4 Styles"))
+        styles.Lines.Add(New FormatDescriptionScriptLine(If(type = SubStationAlphaFileType.ASS, My.Resources.ASSStyleDefaultFormat, My.Resources.SSAStyleDefaultFormat)))
         file.Blocks.Add(styles)
 
         Dim events = New ScriptBlock("Events")
-        events.Lines.Add(New FormatDescriptionScriptLine(If(CBool(type = SubStationAlphaFileType.ASS), My.Resources.ASSDialogueDefaultFormat, My.Resources.SSADialogueDefaultFormat)))
+        events.Lines.Add(New FormatDescriptionScriptLine(If(type = SubStationAlphaFileType.ASS, My.Resources.ASSDialogueDefaultFormat, My.Resources.SSADialogueDefaultFormat)))
         file.Blocks.Add(events)
 
         Return file

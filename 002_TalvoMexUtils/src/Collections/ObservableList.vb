@@ -105,11 +105,11 @@ Namespace Collections
             ' Wraps the single item so handlers get the same IEnumerable shape as the range
             ' methods. The same array goes to both events.
             Dim a As T() = {item}
-            If OnBeforeAdd(CType(a, IEnumerable(Of T))) Then
+            If OnBeforeAdd(a) Then
                 Return
             End If
             Me._internalList.Add(item)
-            OnAfterAdd(CType(a, IEnumerable(Of T)))
+            OnAfterAdd(a)
         End Sub
 
         Public Overridable Sub Clear() Implements IList(Of T).Clear
@@ -145,13 +145,13 @@ Namespace Collections
 
         Public Overridable Function Remove(ByVal item As T) As Boolean Implements IList(Of T).Remove
             Dim a As T() = {item}
-            If OnBeforeRemove(CType(a, IEnumerable(Of T))) Then
+            If OnBeforeRemove(a) Then
                 Return False
             End If
             ' AfterRemove is raised even when r is False, so handlers cannot assume the item was
             ' present.
             Dim r As Boolean = Me._internalList.Remove(item)
-            OnAfterRemove(CType(a, IEnumerable(Of T)))
+            OnAfterRemove(a)
             Return r
         End Function
 
@@ -165,11 +165,11 @@ Namespace Collections
 
         Public Overridable Sub Insert(ByVal index As Integer, ByVal item As T) Implements IList(Of T).Insert
             Dim a As T() = {item}
-            If OnBeforeAdd(CType(a, IEnumerable(Of T))) Then
+            If OnBeforeAdd(a) Then
                 Return
             End If
             Me._internalList.Insert(index, item)
-            OnAfterAdd(CType(a, IEnumerable(Of T)))
+            OnAfterAdd(a)
         End Sub
 
         Public Overridable Default Property Item(ByVal index As Integer) As T Implements IList(Of T).Item
@@ -185,16 +185,16 @@ Namespace Collections
                     Dim added As T() = {value}
                     ' Both Before events must pass before the slot is written. A cancel from
                     ' either one leaves the old value in place.
-                    If OnBeforeRemove(CType(removed, IEnumerable(Of T))) Then
+                    If OnBeforeRemove(removed) Then
                         Return
                     End If
-                    If OnBeforeAdd(CType(added, IEnumerable(Of T))) Then
+                    If OnBeforeAdd(added) Then
                         Return
                     End If
                     Me._internalList(index) = value
                     ' Replacement is reported as a removal followed by an add, in that order.
-                    OnAfterRemove(CType(removed, IEnumerable(Of T)))
-                    OnAfterAdd(CType(added, IEnumerable(Of T)))
+                    OnAfterRemove(removed)
+                    OnAfterAdd(added)
                 End If
             End Set
         End Property
@@ -202,11 +202,11 @@ Namespace Collections
         Public Overridable Sub RemoveAt(ByVal index As Integer) Implements IList(Of T).RemoveAt, IList.RemoveAt
             ' Reading the item first throws for a bad index before any event is raised.
             Dim a As T() = {Me._internalList(index)}
-            If OnBeforeRemove(CType(a, IEnumerable(Of T))) Then
+            If OnBeforeRemove(a) Then
                 Return
             End If
             Me._internalList.RemoveAt(index)
-            OnAfterRemove(CType(a, IEnumerable(Of T)))
+            OnAfterRemove(a)
         End Sub
 
 #End Region
@@ -225,7 +225,7 @@ Namespace Collections
         Public Overridable Function AsReadOnly() As ReadOnlyCollection(Of T)
             ' This is a live view over the list. Later changes show through it, and changes cannot
             ' be made through it.
-            Return New ReadOnlyCollection(Of T)(DirectCast(Me, IList(Of T)))
+            Return New ReadOnlyCollection(Of T)(Me)
         End Function
 
         ''' <summary>
