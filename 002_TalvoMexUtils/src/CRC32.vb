@@ -16,7 +16,7 @@ Public NotInheritable Class CRC32
 
 	Shared Sub New()
 		Dim crc, poly As Integer
-		crc32Table = New Integer(256) {}
+		crc32Table = New Integer(255) {}
 		' Reflected form of the CRC-32 polynomial used by Zip, so bits are processed low bit
 		' first.
 		poly = &HEDB88320
@@ -44,7 +44,7 @@ Public NotInheritable Class CRC32
 
 	Protected Overrides Sub HashCore(ByVal array() As Byte, ByVal ibStart As Integer, ByVal cbSize As Integer)
 		For i As Integer = 0 To cbSize - 1
-			Dim b As Byte = CType(((hashVal) And &HFF) Xor array(ibStart + i), Byte)
+			Dim b As Byte = CType((hashVal And &HFF) Xor array(ibStart + i), Byte)
 			' Integer >> is arithmetic, so the mask clears the copied sign bits.
 			hashVal = (hashVal >> 8) And &HFFFFFF
 			hashVal = hashVal Xor crc32Table(b)
@@ -54,7 +54,7 @@ Public NotInheritable Class CRC32
 	Protected Overrides Function HashFinal() As Byte()
 		' For the ASCII bytes "123456789" the inverted value is &HCBF43926, returned in the
 		' platform's byte order.
-		Return BitConverter.GetBytes(Not (hashVal))
+		Return BitConverter.GetBytes(Not hashVal)
 	End Function
 
 	Public Overrides Sub Initialize()
