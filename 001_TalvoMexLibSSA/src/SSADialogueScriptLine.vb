@@ -10,7 +10,7 @@ Public Class SSADialogueScriptLine
         End Get
     End Property
 
-    Public Overloads Overrides Property [Layer]() As Integer
+    Public Overloads Overrides Property Layer() As Integer
         Get
             ' SSA keeps the layer in the Marked field as "Marked=N". For example, "Marked=0" gives
             ' 0.

@@ -45,13 +45,13 @@ Public Class ScriptBlock
         ' The header ends with vbCrLf, while AppendLine uses Environment.NewLine.
         ret.AppendFormat("[{0}]{1}", BlockName, vbCrLf)
 
-        For Each Line As ScriptLine In Lines
-            ret.AppendLine(Line.Content)
+        For Each line As ScriptLine In Lines
+            ret.AppendLine(line.Content)
         Next
         Return ret.ToString
     End Function
 
-    Private Sub _lines_AfterAdd(ByVal sender As Object, ByVal e As TalvoMex.Utils.Collections.AfterModificationEventArgs(Of TalvoMex.LibSSA.ScriptLine)) Handles _lines.AfterAdd
+    Private Sub _lines_AfterAdd(ByVal sender As Object, ByVal e As AfterModificationEventArgs(Of ScriptLine)) Handles _lines.AfterAdd
         For Each line As ScriptLine In e.AffectedItems
             ' Set after adding so each line's Format resolves through this block.
             line.OwnerBlock = Me
@@ -61,13 +61,13 @@ Public Class ScriptBlock
     ''' <summary>
     ''' Clear is routed here too, so cleared lines also lose their owner.
     ''' </summary>
-    Private Sub _lines_AfterRemove(ByVal sender As Object, ByVal e As TalvoMex.Utils.Collections.AfterModificationEventArgs(Of TalvoMex.LibSSA.ScriptLine)) Handles _lines.AfterClear, _lines.AfterRemove
+    Private Sub _lines_AfterRemove(ByVal sender As Object, ByVal e As AfterModificationEventArgs(Of ScriptLine)) Handles _lines.AfterClear, _lines.AfterRemove
         For Each line As ScriptLine In e.AffectedItems
             line.OwnerBlock = Nothing
         Next
     End Sub
 
-    Private Sub _lines_BeforeAdd(ByVal sender As Object, ByVal e As TalvoMex.Utils.Collections.BeforeModificationEventArgs(Of TalvoMex.LibSSA.ScriptLine)) Handles _lines.BeforeAdd
+    Private Sub _lines_BeforeAdd(ByVal sender As Object, ByVal e As BeforeModificationEventArgs(Of ScriptLine)) Handles _lines.BeforeAdd
         For Each line As ScriptLine In e.AffectedItems
             ' A line owned by another block is refused and must be removed there first. Adding a
             ' line already owned by this block passes.

@@ -7,7 +7,7 @@ Imports System
 Public NotInheritable Class AsyncHelper
 
 #Region "Async delegate invoke helper"
-	' This method will be called when any of the Delegate.InvokeAsyncXXX method complete
+	' This method will be called when any of the InvokeMethodAsync calls without a callback completes
 	Private Shared Sub AsyncMethodCompleted(ByVal ar As IAsyncResult)
 		' Get access to the delegate instance to obtain the output parameters 
 		' and release the resources allocated by BeginInvoke
@@ -16,8 +16,7 @@ Public NotInheritable Class AsyncHelper
 		Catch
 			Return
 		End Try
-		' if there was a "complete callback", then call it passing it the Delegate instance
-		' as an argument
+		' if there was a "complete callback", then call it
 		If Not ar.AsyncState Is Nothing AndAlso TypeOf ar.AsyncState Is DelegateStubs.Sub Then
 			' The completion callback runs on the thread pool thread that ran the delegate,
 			' not on the caller's thread, so Windows Forms controls must be reached through
@@ -200,7 +199,7 @@ Public NotInheritable Class AsyncHelper
 #End Region
 
 #Region "Async function invoke helper"
-	' This method will be called when any of the Function.InvokeAsyncXXX method complete
+	' This method will be called when any of the InvokeFunctionAsync calls without a callback completes
 	Private Shared Sub AsyncFunctionCompleted(Of R)(ByVal ar As IAsyncResult)
 		' Get the value returned by the invoked function
 		Dim returnValue As R
